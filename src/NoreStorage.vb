@@ -110,7 +110,7 @@ Public Class NoreStorage
     Private Function HashDict(ByVal obj As Dictionary(Of String, Object)) As String
         Dim sb As New StringBuilder
         For Each kvp In obj
-            sb.AppendLine(String.Format("{0}={1}", kvp.Key, kvp.Value.ToString))
+            sb.AppendLine(String.Format("{0}={1}", kvp.Key, kvp.Value))
         Next
 
         Dim md5data = Md5Enc(sb.ToString)

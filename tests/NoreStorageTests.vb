@@ -11,6 +11,7 @@ Public Class NoreStorageTests
         Dim storage As New NoreStorage("test.cfg", _folder)
         storage("colour") = "blue"
         storage.Add("size", "12")
+        storage("unset") = Nothing
         storage.Save()
         Return storage
     End Function
@@ -22,7 +23,8 @@ Public Class NoreStorageTests
             Assert.True(loaded.Load())
             Assert.Equal("blue", loaded("colour"))
             Assert.Equal("12", loaded("size"))
-            Assert.Equal(2, loaded.Count)
+            Assert.Equal(3, loaded.Count)
+            Assert.True(loaded.Contains("unset"))
             Assert.Equal(saved.Md5, loaded.Md5)
         End Using
         saved.Dispose()
