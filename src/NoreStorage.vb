@@ -71,7 +71,7 @@ Public Class NoreStorage
 #Region "IO Stuff"
     Public Function Load() As Boolean
         Try
-            _bf = New BinaryFormatter()
+            _bf = New BinaryFormatter() With {.Binder = New StorageBinder()}
             Dim buf As Byte() = My.Computer.FileSystem.ReadAllBytes(StorageLocation)
             _storageStruct = DirectCast(_bf.Deserialize(New MemoryStream(buf)), StorageStructure)
 
@@ -191,5 +191,16 @@ Public Class NoreStorage
         Public AuthDict As Dictionary(Of String, Object)
         Public Md5 As String
     End Structure
+
+    Private Class StorageBinder
+        Inherits SerializationBinder
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            For Each t In {GetType(StorageStructure), GetType(Dictionary(Of String, Object)), GetType(KeyValuePair(Of String, Object)), EqualityComparer(Of String).Default.GetType()}
+                If t.FullName = typeName Then Return t
+            Next
+            Throw New SerializationException(String.Format("{0} is not a type of the store", typeName))
+        End Function
+    End Class
 #End Region
 End Class

@@ -42,6 +42,10 @@ Public Class NoreStorageTests
             Assert.False(loaded.Load(file))
             Assert.Equal(0, loaded.Count)
             Assert.Null(loaded("colour"))
+            Using stream = IO.File.Create(file)
+                Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(stream, New List(Of String) From {"blue"})
+            End Using
+            Assert.Throws(Of Runtime.Serialization.SerializationException)(Function() loaded.Load(file))
         End Using
     End Sub
 
